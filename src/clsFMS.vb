@@ -82,10 +82,10 @@ Public Class clsFMS
                 ' DZAA CEV DAGD6A DAGDO
                 ' we also need to remove the origin and destination from the flight plan
                 Dim parts As String = route
-                ' The first four characters are dropped when the first token is the origin. For
+                ' The origin's characters are dropped when the first token is the origin. For
                 ' origin DZAA, "DZAA CEV DAGD6A DAGDO" becomes "CEV DAGD6A DAGDO". Option Compare
                 ' Text makes the match case-insensitive.
-                If parts.Split(" "c)(0) = origin Then route = route.Substring(4).Trim
+                If parts.Split(" "c)(0) = origin Then route = route.Substring(origin.Length).Trim
 
                 ' FOR DZAA BMT BMTD6A BMTDO
                 ' we also need to remove the final destination from the end of the route.
@@ -121,7 +121,6 @@ Public Class clsFMS
             Dim ex As Exception = ex2
             mySYS.log.addlog("Could not load: " & url & vbCrLf & ex.ToString(), clsLog.Level.ERROR, logTitle)
             ' The caller treats a Nothing result as not connected.
-            Info.status = STATUS.FAIL
             Return Nothing
         End Try
 
