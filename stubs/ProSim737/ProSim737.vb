@@ -45,7 +45,7 @@ Public Class ProSim737
     End Sub
 
     Private Function answer(ByVal query As String) As XElement
-        Dim values As Dictionary(Of String, String) = Nothing
+        Dim values As Dictionary(Of String, String)
         Select Case query
             Case "fms" : values = fms
             Case "aircraft" : values = aircraft
@@ -54,11 +54,12 @@ Public Class ProSim737
                     fms(key) = ""
                 Next
                 fms("cruiseLevel") = "0"
+                values = New Dictionary(Of String, String)
             Case Else
                 Return <root><query><%= query %></query><success>false</success><answer/></root>
         End Select
         Return <root><query><%= query %></query><success>true</success>
-                   <answer><%= If(values, New Dictionary(Of String, String)).Select(Function(kv) New XElement(kv.Key, kv.Value)) %></answer>
+                   <answer><%= values.Select(Function(kv) New XElement(kv.Key, kv.Value)) %></answer>
                </root>
     End Function
 
