@@ -67,10 +67,11 @@ Public Class clsFMS
 
             xmlNodeList = xmlDoc.GetElementsByTagName("cruiseLevel")
             ' The text is in feet and is divided by 100 to give a flight level, for example
-            ' "23000" becomes "230". Non-numeric text throws, and getFMS then returns Nothing.
+            ' "23000" becomes "230". Empty text, a level not yet entered, stays empty. Other
+            ' non-numeric text throws, and getFMS then returns Nothing.
             cruiseLevel = xmlNodeList(0).InnerText
             ' <cruiseLevel type="integer" unit="ft">230</cruiseLevel>
-            cruiseLevel = cruiseLevel / 100
+            If cruiseLevel <> "" Then cruiseLevel = cruiseLevel / 100
 
 
             xmlNodeList = xmlDoc.GetElementsByTagName("flightplan")
@@ -100,15 +101,15 @@ Public Class clsFMS
 
             ' update the log/route information
             If mySYS.prosim.Info.status <> STATUS.FAIL Then
-                ' The flight record is filled from the leg the service already holds, not from
-                ' nextleg, and only while isLoaded is false, so it is written once per flight.
+                ' The flight record is filled from nextleg once it is configured, and only while
+                ' isLoaded is false, so it is written once per flight.
                 With mySYS.ACARS.currentFlight
-                    If Not .isLoaded Then
-                        .Origin = mySYS.FMS.leg.origin
-                        .Destination = mySYS.FMS.leg.Destination
-                        .FlightNumber = mySYS.FMS.leg.FlightNumber
+                    If Not .isLoaded AndAlso nextleg.isOK Then
+                        .Origin = nextleg.origin
+                        .Destination = nextleg.Destination
+                        .FlightNumber = nextleg.FlightNumber
                         .TailNumber = mySYS.FMS.TailNumber
-                        .Route = mySYS.FMS.leg.Route
+                        .Route = nextleg.Route
 
                         .isLoaded = True
                     End If

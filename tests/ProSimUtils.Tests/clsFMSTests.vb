@@ -37,8 +37,14 @@ Public Class clsFMSTests
 
     <Fact>
     Public Sub RouteGivesLegAndInit()
+        ' The flight record waits for a configured route page, then takes the leg read.
+        sim.fms("flightNumber") = ""
+        mySYS.FMS.ServiceTask()
+        Assert.False(mySYS.ACARS.currentFlight.isLoaded)
+        sim.fms("flightNumber") = "AF1080"
         mySYS.FMS.ServiceTask()
         Dim fms = mySYS.FMS
+        Assert.Equal("LFPG EGLL AF1080 F-GKXA OPALE UL610 BIG", String.Join(" ", mySYS.ACARS.currentFlight.Origin, mySYS.ACARS.currentFlight.Destination, mySYS.ACARS.currentFlight.FlightNumber, mySYS.ACARS.currentFlight.TailNumber, mySYS.ACARS.currentFlight.Route))
         Assert.Equal(STATUS.OK, fms.Info.status)
         Assert.Equal("Origin: LFPG" & vbCrLf & "Dest: EGLL" & vbCrLf & "FlightNo: AF1080" & vbCrLf & "TailNumber: F-GKXA", fms.Info.lblStatus())
         Assert.Equal("OPALE UL610 BIG", fms.leg.Route)
