@@ -82,11 +82,10 @@ Public Class clsFMS
 
                 ' DZAA CEV DAGD6A DAGDO
                 ' we also need to remove the origin and destination from the flight plan
-                Dim parts As String = route
                 ' The origin's characters are dropped when the first token is the origin. For
                 ' origin DZAA, "DZAA CEV DAGD6A DAGDO" becomes "CEV DAGD6A DAGDO". Option Compare
                 ' Text makes the match case-insensitive.
-                If parts.Split(" "c)(0) = origin Then route = route.Substring(origin.Length).Trim
+                If route.Split(" "c)(0) = origin Then route = route.Substring(origin.Length).Trim
 
                 ' FOR DZAA BMT BMTD6A BMTDO
                 ' we also need to remove the final destination from the end of the route.
@@ -118,8 +117,7 @@ Public Class clsFMS
 
             Return nextleg
 
-        Catch ex2 As Exception
-            Dim ex As Exception = ex2
+        Catch ex As Exception
             mySYS.log.addlog("Could not load: " & url & vbCrLf & ex.ToString(), clsLog.Level.ERROR, logTitle)
             ' The caller treats a Nothing result as not connected.
             Return Nothing
@@ -187,9 +185,7 @@ Public Class clsFMS
             Info.status = STATUS.OK
             Exit Sub
 
-        Catch ex2 As Exception
-            Dim ex As Exception
-            ex = ex2
+        Catch ex As Exception
             mySYS.log.addlog(ex.ToString(), clsLog.Level.FATAL, logTitle)
             Info.status = STATUS.FAIL
         End Try
@@ -426,8 +422,7 @@ Public Class clsFMS
 
                 ' With no destination, the distance is measured to latitude 0, longitude 0.
                 If Me.Destination = "" Then
-                    Dim dummy As myUtils.GeoUtils.Coordinates = Nothing
-                    dest = dummy
+                    dest = Nothing
                     dest.lat = 0
                     dest.lon = 0
                 Else
